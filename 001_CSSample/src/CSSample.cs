@@ -49,7 +49,7 @@ namespace CSSample
 			ScannerMng.SIResult result;	
 
 			result = m_scanner.SI_OpenInterface(m_ScannerName);
-			if (result != ScannerMng.SIResult.SI_SUCCESS)
+			if (result != ScannerMng.SIResult.SIR_SUCCESS)
 			{
 				string errorText = "";
 				
@@ -131,11 +131,11 @@ namespace CSSample
 			Application.DoEvents();
 			if (m_progressDialog.Canceled)
 			{
-				return ScannerMng.SICallbackResult.SI_CALLBACK_ABORT_SCAN;
+				return ScannerMng.SICallbackResult.CANCEL;
 			}
 			else
 			{
-				return ScannerMng.SICallbackResult.SI_CALLBACK_CONTINUE_SCAN;
+				return ScannerMng.SICallbackResult.CONTINUE;
 			}
 		}
 
@@ -145,9 +145,9 @@ namespace CSSample
 			ScannerMng.SIResult result;
 
 			result = m_scanner.SI_IsCalibrated(ref calibrationState);
-			if (result == ScannerMng.SIResult.SI_SUCCESS)
+			if (result == ScannerMng.SIResult.SIR_SUCCESS)
 			{
-				if (calibrationState == ScannerMng.SICalibrationState.SI_DEVICE_NOT_CALIBRATED)
+				if (calibrationState == ScannerMng.SICalibrationState.NOT_CALIBRATED)
 				{
 					DialogResult dialogResult = MessageBox.Show("The scanner is not calibrated.\nDo you want to calibrate now?",
 						"ScanToFile", MessageBoxButtons.YesNo, MessageBoxIcon.Warning);
@@ -163,11 +163,11 @@ namespace CSSample
 						m_progressDialog.Text = "Calibrating...";
 						m_progressDialog.Show();
 						Application.DoEvents();
-						result = m_scanner.SI_Calibrate(ScannerMng.SICalibrationTarget.SI_CALIBRATION_FRONT,
+						result = m_scanner.SI_Calibrate(ScannerMng.SICalibrationTarget.SI_CT_DEFAULT,
 							new ScannerMng.ProgressCallbackDelegate(CalibrationProgressHandler));
 						m_progressDialog.Close();
 						m_progressDialog = null;
-						if (result == ScannerMng.SIResult.SI_SUCCESS)
+						if (result == ScannerMng.SIResult.SIR_SUCCESS)
 						{
 							MessageBox.Show("Calibration was successful.", "ScanToFile");
 						}
@@ -198,7 +198,7 @@ namespace CSSample
 		{
 			ScannerMng.SIPaperStatus paperStatus = 0;
 			m_scanner.SI_GetPaperStatus(ref paperStatus);
-			while (paperStatus == ScannerMng.SIPaperStatus.SI_NO_PAPER)
+			while (paperStatus == ScannerMng.SIPaperStatus.SI_PS_PAPER_OUT)
 			{
 				DialogResult dialogResult = MessageBox.Show(message,
 					"ScanToFile", MessageBoxButtons.OKCancel);
@@ -375,16 +375,16 @@ namespace CSSample
 				result = m_scanner.SI_ReadImageData(buf, 10, 0, ref numLinesRead);
 				// With zero lines read, sourceIndex starts negative and the loop does nothing.
 				AlignInPlace(ref buf, (int)numLinesRead, bytesPerLine);
-				if (result == ScannerMng.SIResult.SI_SUCCESS && numLinesRead > 0)
+				if (result == ScannerMng.SIResult.SIR_SUCCESS && numLinesRead > 0)
 				{
 					bmpFile.Write(buf, (uint)((ulong)numLinesRead * (ulong)alignedBytesPerLine));
 				}
 			}
-			while (result == ScannerMng.SIResult.SI_SUCCESS);
+			while (result == ScannerMng.SIResult.SIR_SUCCESS);
 
-			// SI_DONE ends the loop normally; any other result is shown as an error, and the
+			// SIR_ENDOFDATA ends the loop normally; any other result is shown as an error, and the
 			// partial file is still closed and opened.
-			if (result != ScannerMng.SIResult.SI_DONE && result != ScannerMng.SIResult.SI_SUCCESS)
+			if (result != ScannerMng.SIResult.SIR_ENDOFDATA && result != ScannerMng.SIResult.SIR_SUCCESS)
 			{
 				string errorText = "";
 				m_scanner.SI_GetLastErrorText(ref errorText);

@@ -45,7 +45,7 @@ Public Class VBSample
         result = m_scanner.SI_OpenInterface(m_ScannerName)
         ' A failed open also leaves m_scannerReady False, so CleanUp never calls SI_CloseInterface
         ' on a session that was not opened.
-        If (result <> SIResult.SI_SUCCESS) Then
+        If (result <> SIResult.SIR_SUCCESS) Then
             Dim errorDescription As String = ""
             m_scanner.SI_GetLastErrorText(errorDescription)
             MessageBox.Show(errorDescription)
@@ -129,11 +129,11 @@ Public Class VBSample
         Application.DoEvents()
 
         If m_progressDialog.Canceled Then
-            ' Returning SI_CB_CANCEL asks the library to stop calibrating.
-            Return SICallbackResult.SI_CB_CANCEL
+            ' Returning CANCEL asks the library to stop calibrating.
+            Return SICallbackResult.CANCEL
         End If
 
-        Return SICallbackResult.SI_CB_NOERR
+        Return SICallbackResult.CONTINUE
     End Function
 
     ' CheckForCalibration
@@ -153,11 +153,11 @@ Public Class VBSample
         result = m_scanner.SI_IsCalibrated(calibrationState)
 
         ' A failed query returns False, which aborts the scan before any paper prompt.
-        If result <> SIResult.SI_SUCCESS Then
+        If result <> SIResult.SIR_SUCCESS Then
             Return False
         End If
 
-        If calibrationState = SICalibrationState.SI_NOT_CALIBRATED Then
+        If calibrationState = SICalibrationState.NOT_CALIBRATED Then
             Dim dlgResult As DialogResult
             dlgResult = MessageBox.Show( _
                 "The scanner is not calibrated." + ControlChars.NewLine + _
@@ -185,7 +185,7 @@ Public Class VBSample
 
                 ' Calibrate the scanner.
                 result = m_scanner.SI_Calibrate( _
-                    SICalibrationTarget.SI_CAL_REFLECTANCE, _
+                    SICalibrationTarget.SI_CT_DEFAULT, _
                     AddressOf Me.CalibrationProgressHandler)
 
                 ' The dialog is closed and cleared only after SI_Calibrate returns, because the
@@ -193,7 +193,7 @@ Public Class VBSample
                 m_progressDialog.Close()
                 m_progressDialog = Nothing
 
-                If result = SIResult.SI_SUCCESS Then
+                If result = SIResult.SIR_SUCCESS Then
                     MessageBox.Show("Calibration was successful.", "ScanToFile")
                 Else
                     Dim errorText As String = ""
@@ -437,15 +437,15 @@ Public Class VBSample
 
             ' Only a successful read is written, as whole aligned lines. The loop ends on the
             ' first other result, including end of page.
-            If (rc = SIResult.SI_SUCCESS) AndAlso (numLinesScanned > 0) Then
+            If (rc = SIResult.SIR_SUCCESS) AndAlso (numLinesScanned > 0) Then
                 outFile.Write(scanBuffer, numLinesScanned * dwordAlignedBytesPerLine)
             End If
 
             ' Write this lines to the .bmp file, stop if an error occured.
-        Loop Until rc <> SIResult.SI_SUCCESS
+        Loop Until rc <> SIResult.SIR_SUCCESS
 
         ' Handle the error condtions that are expected at the end of a successful scan.
-        If (rc <> SIResult.SI_CNTRL_ENDOFPAGE) AndAlso (rc <> SIResult.SI_SUCCESS) Then
+        If (rc <> SIResult.SIR_ENDOFDATA) AndAlso (rc <> SIResult.SIR_SUCCESS) Then
             Dim errorText As String = ""
             m_scanner.SI_GetLastErrorText(errorText)
             MessageBox.Show(errorText, "ScanToFile")

@@ -20,6 +20,11 @@ internal class NativeMethods
     [SuppressUnmanagedCodeSecurity]
     public static extern unsafe HINSTANCE__* LoadLibraryA(sbyte* p0);
 
+    [DllImport("kernel32.dll", CallingConvention=CallingConvention.Cdecl, SetLastError=true)]
+    [MethodImpl(MethodImplOptions.Unmanaged)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern unsafe void* GetProcAddress(HINSTANCE__* p0, sbyte* p1);
+
     /// <summary>
     /// Hands scan progress to the registered callback and returns its result.
     /// </summary>
@@ -46,6 +51,42 @@ internal class Scanner : IDisposable
     public unsafe Scanner()
     {
         m_hScannerDLL = null;
+    }
+
+    /// <summary>
+    /// Loads the driver library by file name; an ApplicationException says when it cannot.
+    /// </summary>
+    public unsafe Scanner(string dllFilename)
+    {
+        IntPtr fileName = Marshal.StringToHGlobalAnsi(dllFilename);
+        try
+        {
+            m_hScannerDLL = NativeMethods.LoadLibraryA((sbyte*)fileName);
+        }
+        finally
+        {
+            Marshal.FreeHGlobal(fileName);
+        }
+        if (m_hScannerDLL == null)
+        {
+            throw new ApplicationException("Unable to load the scanner library " + dllFilename + ".");
+        }
+    }
+
+    /// <summary>
+    /// The driver's entry point of that name, as a delegate of type T.
+    /// </summary>
+    public unsafe T GetEntryPoint<T>(string name)
+    {
+        IntPtr procName = Marshal.StringToHGlobalAnsi(name);
+        try
+        {
+            return Marshal.GetDelegateForFunctionPointer<T>((IntPtr)NativeMethods.GetProcAddress(m_hScannerDLL, (sbyte*)procName));
+        }
+        finally
+        {
+            Marshal.FreeHGlobal(procName);
+        }
     }
 
     /// <summary>

@@ -1,0 +1,11 @@
+namespace CSSamplePI
+{
+    static class Program
+    {
+        [System.STAThread]
+        static void Main()
+        {
+            System.Windows.Forms.Application.Run(new CSSamplePI());
+        }
+    }
+}
