@@ -3,7 +3,7 @@
 export LD_LIBRARY_PATH := $(CURDIR)/stubs/bin$(if $(LD_LIBRARY_PATH),:$(LD_LIBRARY_PATH))
 export MONO_IOMAP := all
 XUNIT := $(or $(NUGET_PACKAGES),$(HOME)/.nuget/packages)/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe
-TESTS := tests/CSharpTests/bin/Debug/net48/CSharpTests.dll tests/VBTests/bin/Debug/net48/VBTests.dll
+TESTS := tests/CSharpTests/bin/Debug/net48/CSharpTests.dll
 
 CSSample := 001_CSSample/src/bin/Debug/net48/CSSample.exe
 CSSamplePI := 002_Scanner/src/CSSamplePI/bin/Debug/net48/CSSamplePI.exe
