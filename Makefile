@@ -1,9 +1,9 @@
 # make test: builds the native stand-ins, every project, and runs all the tests under Xvfb.
-# make run-PROGRAM (CSSample, CSSamplePI, VBSample, VBSamplePI): starts that program under Mono.
+# make run-PROGRAM (CSSample, CSSamplePI, VBSample, VBSamplePI): starts that program under Mono,
+# in this folder, where it writes its BMP.
 export LD_LIBRARY_PATH := $(CURDIR)/stubs/bin$(if $(LD_LIBRARY_PATH),:$(LD_LIBRARY_PATH))
-export MONO_IOMAP := all
 XUNIT := $(or $(NUGET_PACKAGES),$(HOME)/.nuget/packages)/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe
-TESTS := tests/CSharpTests/bin/Debug/net48/CSharpTests.dll
+TESTS := tests/CSharpTests/bin/Debug/net48/CSharpTests.dll tests/VBTests/bin/Debug/net48/VBTests.dll
 
 CSSample := 001_CSSample/src/bin/Debug/net48/CSSample.exe
 CSSamplePI := 002_Scanner/src/CSSamplePI/bin/Debug/net48/CSSamplePI.exe
@@ -22,7 +22,7 @@ build: stubs
 	dotnet build All.slnx
 
 test: build
-	xvfb-run -a -s "-screen 0 1024x768x24" sh -c 'for t in $(TESTS); do mono $(XUNIT) $$t || exit 1; done'
+	xvfb-run -a -s "-screen 0 1024x768x24" sh -c 'rc=0; for t in $(TESTS); do mono $(XUNIT) $$t || rc=1; done; exit $$rc'
 
 run-%: build
-	cd $(dir $($*)) && mono $(notdir $($*))
+	mono $($*)

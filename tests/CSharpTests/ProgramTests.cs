@@ -139,7 +139,8 @@ namespace CSharpTests
             using (var answerer = new Answerer(NoCalibration))
             using (var form = new TForm())
             {
-                foreach (string mode in new[] { "B&W", "Gray", "Color" })
+                // Ends on the scanner's own current mode, which the other tests find at start.
+                foreach (string mode in new[] { "B&W", "Color", "Gray" })
                 {
                     Combo(form, "scanModeComboBox").SelectedItem = mode;
                     Scan(form);
@@ -156,7 +157,8 @@ namespace CSharpTests
                 var form = new TForm();
                 form.Show();
                 form.Close();
-                AssertReleased(form);
+                Assert.True(form.IsDisposed);
+                AssertLibraryFreed();
                 using (var next = new TForm())
                 {
                     Assert.Equal(3, Combo(next, "scanModeComboBox").Items.Count);
@@ -169,9 +171,8 @@ namespace CSharpTests
         {
         }
 
-        protected virtual void AssertReleased(Form form)
+        protected virtual void AssertLibraryFreed()
         {
-            Assert.True(form.IsDisposed);
         }
     }
 
@@ -186,11 +187,9 @@ namespace CSharpTests
         protected override string OutFilename => "CSSample.bmp";
         protected override int PelsPerMeterAt300Dpi => 11811;
 
-        protected override unsafe void AssertReleased(Form form)
+        protected override void AssertLibraryFreed()
         {
-            base.AssertReleased(form);
-            object scanner = Reflect.Get(Reflect.Get(form, "m_scanner"), "m_scanner");
-            Assert.True(Pointer.Unbox(Reflect.Get(scanner, "m_hScannerDLL")) == null);
+            Assert.DoesNotContain("/DPORT487.dll", File.ReadAllText("/proc/self/maps"));
         }
 
         /// <summary>
