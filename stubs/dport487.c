@@ -160,6 +160,8 @@ uint32_t SI_CloseInterface(void)
 {
     if (!s_open) return fail(SIR_INTERFACE_NOT_OPEN);
     s_open = s_scanning = 0;
+    free(s_page);
+    s_page = NULL;
     return SIR_SUCCESS;
 }
 
