@@ -88,11 +88,11 @@ namespace CSSample
 				{
 					scanModeComboBox.Items.Add(m_colorText);
 				}
-				// The index i is only right if every earlier mode was one of the three known ones.
-				// An unknown mode adds no item, which shifts later indexes.
+				// An unknown mode adds no item, so the current mode is selected as the last item
+				// added, not by its index in the scanner's list.
 				if (scanModeProp.list.items.piVal[i] == scanModeProp.list.current.iVal)
 				{
-					scanModeComboBox.SelectedIndex = i;
+					scanModeComboBox.SelectedIndex = scanModeComboBox.Items.Count - 1;
 				}
 			}
 

@@ -138,10 +138,10 @@ Private Sub PopulateControls()
             scanModeComboBox.Items.Add(m_colorText)
         End If
 
-        ' Using i as the combo index only lines up while every listed code adds exactly one
-        ' item.
+        ' Any other code adds no item, so the current mode is selected as the last item added,
+        ' not by its index i in the scanner's list.
         If scanModes(i) = prop.list.current.iVal Then
-            scanModeComboBox.SelectedIndex = i
+            scanModeComboBox.SelectedIndex = scanModeComboBox.Items.Count - 1
         End If
     Next i
 

@@ -3,6 +3,7 @@ using System.ComponentModel;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using Xunit;
 
@@ -180,6 +181,33 @@ namespace CSharpTests
     {
         protected override string OutFilename => "CSSamplePI.bmp";
         protected override int PelsPerMeterAt300Dpi => 11811;
+
+        /// <summary>
+        /// The stand-in's mode list, as SI_GetProperty hands it out, gets a mode that the program
+        /// does not know in place of B&amp;W, before the current Gray.
+        /// </summary>
+        [Fact]
+        public void AModeTheProgramDoesNotKnowShiftsNoSelection()
+        {
+            var prop = new Scanner.SIProperty { propertyID = Scanner.SIProperty.SIP_SCAN_MODE };
+            Scanner.SIScanner.SI_OpenInterface("DocketPORT487");
+            Scanner.SIScanner.SI_GetProperty(prop);
+            Scanner.SIScanner.SI_CloseInterface();
+            Marshal.WriteInt32(prop.list.items.piVal, 5);
+            try
+            {
+                using (var answerer = new Answerer(NoCalibration))
+                using (var form = new CSSamplePI.CSSamplePI())
+                {
+                    Assert.Equal(new object[] { "Gray", "Color" }, Combo(form, "scanModeComboBox").Items.Cast<object>());
+                    Assert.Equal("Gray", Combo(form, "scanModeComboBox").SelectedItem);
+                }
+            }
+            finally
+            {
+                Marshal.WriteInt32(prop.list.items.piVal, Scanner.SIProperty.SI_SCANMODE_BW);
+            }
+        }
     }
 
     public class CSSampleTests : ProgramTests<CSSample.CSSample>

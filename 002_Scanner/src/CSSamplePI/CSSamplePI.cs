@@ -92,8 +92,8 @@ namespace CSSamplePI
             int[] list = new int[propInfo.list.numItems];
             Marshal.Copy(propInfo.list.items.piVal, list, 0, propInfo.list.numItems);
             scanModeComboBox.Items.Clear();
-            // Combo index i matches list index i only when every mode the driver reports is BW,
-            // gray or RGB. Any other value is skipped, which shifts the indexes.
+            // A mode other than BW, gray or RGB adds no item, so the current mode is selected as
+            // the last item added, not by its index in the driver's list.
             for (int i = 0; i < list.Length; ++i)
             {
                 ///  check for each scan mode
@@ -115,7 +115,7 @@ namespace CSSamplePI
                 /// set the default ScanMode selection based on Scanner default setting
                 if (list[i] == propInfo.list.current.iVal)
                 {
-                        scanModeComboBox.SelectedIndex = i;
+                        scanModeComboBox.SelectedIndex = scanModeComboBox.Items.Count - 1;
                 }
             }
 
