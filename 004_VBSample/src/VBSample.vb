@@ -86,7 +86,7 @@ Public Class VBSample
             End If
 
             If scanProp.list.items.piVal(i) = scanProp.list.current.iVal Then
-                scanModeComboBox.SelectedIndex = i
+                scanModeComboBox.SelectedIndex = scanModeComboBox.Items.Count - 1
             End If
         Next
 
@@ -373,6 +373,10 @@ Public Class VBSample
     '-------------------------------------------------------------------------
     Private Sub OnScanButtonClicked(ByVal sender As System.Object, ByVal e As System.EventArgs) _
     Handles scanButton.Click
+
+        If m_scannerReady.Equals(False) Then
+            Exit Sub
+        End If
 
         ' The button stays disabled for the whole scan, so DoEvents in the calibration callback
         ' cannot start a second scan. Every exit path re-enables it.

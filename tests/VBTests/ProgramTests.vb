@@ -30,7 +30,7 @@ Public MustInherit Class ProgramTests(Of TForm As {Form, New})
     ''' Clicks Scan. Its last step, the shell's open of the BMP, fails under Mono by Mono's own
     ''' defect; the file is complete before it.
     ''' </summary>
-    Private Shared Sub Scan(ByVal form As Form)
+    Protected Shared Sub Scan(ByVal form As Form)
         Try
             GetType(TForm).GetMethod("OnScanButtonClicked", Reflect.Private).Invoke(form, New Object() {form, EventArgs.Empty})
         Catch e As TargetInvocationException When TypeOf e.InnerException Is Win32Exception
@@ -172,7 +172,7 @@ Public Class VBSampleTests
     End Sub
 
     <Fact>
-    Public Sub ADriverThatCannotBeLoadedShowsTheApplicationExceptionsMessage()
+    Public Sub ADriverThatCannotBeLoadedShowsTheApplicationExceptionsMessageAndScanDoesNothing()
         Dim driver As String = Environment.GetEnvironmentVariable("LD_LIBRARY_PATH").Split(":"c) _
             .Select(Function(folder) IO.Path.Combine(folder, "DPORT487.dll")).First(AddressOf File.Exists)
         File.Move(driver, driver & ".away")
@@ -180,6 +180,8 @@ Public Class VBSampleTests
             Using answerer As New Answerer(AddressOf NoCalibration), form As New VBSample.VBSample()
                 Assert.Equal(New String() {"Unable to load the scanner library DPORT487.dll."}, answerer.Messages)
                 Assert.Empty(Combo(form, "scanModeComboBox").Items)
+                Scan(form)
+                Assert.Single(answerer.Messages)
             End Using
         Finally
             File.Move(driver & ".away", driver)
