@@ -5,22 +5,22 @@ using System.Security;
 
 internal class NativeMethods
 {
-    [DllImport("kernel32.dll", CallingConvention=CallingConvention.Cdecl, SetLastError=true)]
+    [DllImport("kernel32.dll", CallingConvention=CallingConvention.StdCall, SetLastError=true)]
     [SuppressUnmanagedCodeSecurity]
     [MethodImpl(MethodImplOptions.Unmanaged)]
     public static extern void Sleep(uint p0);
 
-    [DllImport("kernel32.dll", CallingConvention=CallingConvention.Cdecl, SetLastError=true)]
+    [DllImport("kernel32.dll", CallingConvention=CallingConvention.StdCall, SetLastError=true)]
     [SuppressUnmanagedCodeSecurity]
     [MethodImpl(MethodImplOptions.Unmanaged)]
     public static extern unsafe int FreeLibrary(HINSTANCE__* p0);
 
-    [DllImport("kernel32.dll", CallingConvention=CallingConvention.Cdecl, SetLastError=true)]
+    [DllImport("kernel32.dll", CallingConvention=CallingConvention.StdCall, SetLastError=true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [SuppressUnmanagedCodeSecurity]
     public static extern unsafe HINSTANCE__* LoadLibraryA(sbyte* p0);
 
-    [DllImport("kernel32.dll", CallingConvention=CallingConvention.Cdecl, SetLastError=true)]
+    [DllImport("kernel32.dll", CallingConvention=CallingConvention.StdCall, SetLastError=true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [SuppressUnmanagedCodeSecurity]
     public static extern unsafe void* GetProcAddress(HINSTANCE__* p0, sbyte* p1);
