@@ -114,17 +114,16 @@ namespace CSSample
         {
             if (m_isOpen)
             {  
-                // Reopening drops the file in progress without writing its headers, so that file
-                // keeps whatever header bytes it had.
-                m_binaryWriter.Close();
-                m_isOpen = false;
+                // Reopening finishes the file in progress first, headers and all.
+                Close();
             }
 
             m_binaryWriter = new BinaryWriter( new FileStream(filepath, FileMode.Create, FileAccess.Write));
 
 			// Reset per file, so the next Write writes headers and the color table again and the
-			// byte count starts from zero.
+			// offset and byte count start from zero.
 			m_dataWritten = false;
+			m_bmFileHeader.bfOffBits = 0;
 			m_currentFileOffset = 0;
 			m_totalImageBytesWritten = 0;
             m_isOpen = true;
@@ -148,11 +147,16 @@ namespace CSSample
 				m_bmFileHeader.bfSize = (uint)(m_bmFileHeader.bfOffBits + m_totalImageBytesWritten);
 				m_bmInfoHeader.biSizeImage = (uint)m_totalImageBytesWritten;
 
-				Seek(0);
-				WriteHeaders();
-
-				m_binaryWriter.Close();
-				m_isOpen = false;
+				try
+				{
+					Seek(0);
+					WriteHeaders();
+				}
+				finally
+				{
+					m_binaryWriter.Close();
+					m_isOpen = false;
+				}
 			}
 		}
 
@@ -260,7 +264,7 @@ namespace CSSample
         /// Runs once per file, before the first pixel bytes, and leaves the stream positioned at
         /// bfOffBits so pixel data follows the color table directly.
         /// </summary>
-        private void DoFirstWrite()
+        private bool DoFirstWrite()
         {           
             int numTablelements = 0;
             int colorTableSize = 0;
@@ -296,9 +300,8 @@ namespace CSSample
             }
             catch
             {
-                // If the headers fail, the color table and offset are skipped, yet the caller
-                // still sets m_dataWritten and appends the pixel data.
-                return;
+                // The caller writes no pixel data and tries the headers again on its next Write.
+                return false;
             }
 
             // Do this here to stop problems with changing the color table
@@ -313,6 +316,7 @@ namespace CSSample
 
             // Set the current file pos
             m_currentFileOffset = (int)m_bmFileHeader.bfOffBits;
+            return true;
         }
         
         /// <summary>
@@ -331,7 +335,10 @@ namespace CSSample
 
             if (!m_dataWritten)
             {                
-                DoFirstWrite();
+                if (!DoFirstWrite())
+                {
+                    return retVal;
+                }
                 m_dataWritten = true;
             }
 

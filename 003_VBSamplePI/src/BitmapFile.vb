@@ -40,16 +40,15 @@ Public Class BitmapFile
     Public Sub Open(ByVal filepath As String)
         ' Call to Open or Create the desired file. If it exists, it will be overwritten.
         If m_isOpen Then
-            ' Switching files this way skips Close, so the previous file keeps the header written
-            ' at its first Write.
-            m_binaryWriter.Close()
-            m_isOpen = False
+            ' Switching files this way first closes the previous file, with its final sizes.
+            Close()
         End If
 
         m_binaryWriter = New System.IO.BinaryWriter(New System.IO.FileStream(filepath, IO.FileMode.Create, IO.FileAccess.Write))
         ' Reset so the next Write emits headers and palette again for the new file; width, height
         ' and bit depth carry over.
         m_dataWritten = False
+        m_bmFileHeader.bfOffBits = 0
         m_currentFileOffset = 0
         m_totalImageBytesWritten = 0
         m_isOpen = True
@@ -66,10 +65,13 @@ Public Class BitmapFile
         m_bmInfoHeader.biSizeImage = CUInt(m_totalImageBytesWritten)
         ' Headers are a fixed 54 bytes, so rewriting them at offset 0 leaves the palette and image
         ' data untouched.
-        Seek(0)
-        WriteHeaders()
-        m_binaryWriter.Close()
-        m_isOpen = False
+        Try
+            Seek(0)
+            WriteHeaders()
+        Finally
+            m_binaryWriter.Close()
+            m_isOpen = False
+        End Try
 
     End Sub
 
@@ -165,7 +167,7 @@ Public Class BitmapFile
     End Sub
 
 
-    Private Sub DoFirstWrite()
+    Private Function DoFirstWrite() As Boolean
         ' The next function works much like a constructor, it handles the initialization of the metadata
         ' and writes the blank information to file.
         ' This only needs to be called once, no support is provided for creating a set of bitmap files of different
@@ -199,7 +201,8 @@ Public Class BitmapFile
         Try
             WriteHeaders()
         Catch
-            Exit Sub
+            ' Write then writes no data and tries the headers again next time.
+            Return False
         End Try
 
         ' For 24 bits numColors is 0, so no palette is written and data starts at byte 54.
@@ -211,8 +214,9 @@ Public Class BitmapFile
         Next
 
         m_currentFileOffset = CInt(m_bmFileHeader.bfOffBits)
+        Return True
 
-    End Sub
+    End Function
 
     ''' <summary>
     ''' Bytes go out exactly as given, so rows must already be padded to a multiple of 4 bytes, e.g.
@@ -228,7 +232,10 @@ Public Class BitmapFile
 
         ' The header written here carries sizes that only Close corrects.
         If m_dataWritten = False Then
-            DoFirstWrite()  ' Write Bitmap Header
+            If Not DoFirstWrite() Then  ' Write Bitmap Header
+                Write = success
+                Exit Function
+            End If
             m_dataWritten = True
         End If
 

@@ -89,12 +89,10 @@ namespace CSSamplePI
         */
         public void Open(string filepath)
         {
-            // Reopening without Close drops the old file's header fix-up, so that file keeps the
-            // sizes from its first write.
+            // Reopening finishes the old file first, with its header fix-up.
             if (m_isOpen)
             {
-                m_binaryWriter.Close();
-                m_isOpen = false;
+                Close();
             }
             // FileMode.Create truncates an existing file. Exceptions from the path reach the
             // caller, and the scan handler catches them.
@@ -102,6 +100,7 @@ namespace CSSamplePI
             // Resetting this makes the next Write emit headers and color table again for the new
             // file.
             m_dataWritten = false;
+            m_bmFileHeader.bfOffBits = 0;
             m_currentFileOffset = 0;
             m_totalImageBytesWritten = 0;
             m_isOpen = true;
@@ -139,11 +138,17 @@ namespace CSSamplePI
             m_bmInfoHeader.biSizeImage = (UInt32)m_totalImageBytesWritten;
             // Headers are rewritten in place over the ones DoFirstWrite put at offset 0. Their
             // length is fixed, so the color table and pixel data after them stay intact.
-            Seek(0);
-            WriteHeaders();
-            //  clean up
-            m_binaryWriter.Close();
-            m_isOpen = false;
+            try
+            {
+                Seek(0);
+                WriteHeaders();
+            }
+            finally
+            {
+                //  clean up
+                m_binaryWriter.Close();
+                m_isOpen = false;
+            }
         }
         /**
          * @brief 
@@ -282,7 +287,7 @@ namespace CSSamplePI
             m_binaryWriter.Write(m_bmInfoHeader.biClrUsed);
             m_binaryWriter.Write(m_bmInfoHeader.biClrImportant);
         }
-        private void DoFirstWrite()
+        private bool DoFirstWrite()
         {
             int numberOfColors = 0;
             int colorTableSize = 0;
@@ -318,9 +323,8 @@ namespace CSSamplePI
             }
             catch
             {
-                // If the header write fails, the color table is skipped. The caller still marks
-                // data as written and appends pixels at the current position.
-                return;
+                // The caller writes no pixels and tries the headers again on its next Write.
+                return false;
             }
 
             for (int i = 0; i < numberOfColors; ++i)
@@ -333,6 +337,7 @@ namespace CSSamplePI
                 m_binaryWriter.Write(m_colorTable[i].rgbReserved);
             }
             m_currentFileOffset = (int)m_bmFileHeader.bfOffBits;
+            return true;
         }
         #endregion
         #region public functions
@@ -358,7 +363,10 @@ namespace CSSamplePI
             //  first time writing, we need to write the headers and the color table
             if (!m_dataWritten)
             {
-                DoFirstWrite();
+                if (!DoFirstWrite())
+                {
+                    return result;
+                }
                 m_dataWritten = true;
             }
             //  now write the image data 
