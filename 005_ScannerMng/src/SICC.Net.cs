@@ -8,37 +8,37 @@ internal class NativeMethods
     [DllImport("kernel32.dll", CallingConvention=CallingConvention.StdCall, SetLastError=true)]
     [SuppressUnmanagedCodeSecurity]
     [MethodImpl(MethodImplOptions.Unmanaged)]
-    public static extern void Sleep(uint p0);
+    public static extern void Sleep(uint milliseconds);
 
     [DllImport("kernel32.dll", CallingConvention=CallingConvention.StdCall, SetLastError=true)]
     [SuppressUnmanagedCodeSecurity]
     [MethodImpl(MethodImplOptions.Unmanaged)]
-    public static extern unsafe int FreeLibrary(HINSTANCE__* p0);
+    public static extern unsafe int FreeLibrary(HINSTANCE__* module);
 
     [DllImport("kernel32.dll", CallingConvention=CallingConvention.StdCall, SetLastError=true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe HINSTANCE__* LoadLibraryA(sbyte* p0);
+    public static extern unsafe HINSTANCE__* LoadLibraryA(sbyte* fileName);
 
     [DllImport("kernel32.dll", CallingConvention=CallingConvention.StdCall, SetLastError=true)]
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe void* GetProcAddress(HINSTANCE__* p0, sbyte* p1);
+    public static extern unsafe void* GetProcAddress(HINSTANCE__* module, sbyte* procName);
 
     /// <summary>
     /// Hands scan progress to the registered callback and returns its result.
     /// </summary>
     internal static int ReportProgress(uint percentComplete)
     {
-        int num = 0;
+        int result = 0;
         // With no callback instance registered, progress is reported as 0 and nothing is called.
         if (ScannerMng.SIScanner.s_callbackInstance != null)
         {
             // The callback's return value is cast to int and passed straight back to the caller of
             // ReportProgress.
-            num = (int)ScannerMng.SIScanner.s_callbackInstance.m_progressCallback(percentComplete);
+            result = (int)ScannerMng.SIScanner.s_callbackInstance.m_progressCallback(percentComplete);
         }
-        return num;
+        return result;
     }
 }
 /// <summary>

@@ -6,7 +6,7 @@ namespace ScannerMng
 {
     public partial class SIScanner : IDisposable
     {
-        private readonly Scanner m_scanner = default(Scanner);
+        private readonly Scanner m_scanner;
 
         public ProgressCallbackDelegate m_progressCallback;
 
@@ -246,7 +246,7 @@ namespace ScannerMng
         /// </summary>
         private unsafe void NativeItemsToManaged(ushort nativeType, int numItems, SINative.SIValue* nativeItems, SIValue items)
         {
-            if (nativeType == 1 && numItems > 0)
+            if (nativeType == SIProperty.SI_INT32 && numItems > 0)
             {
                 items.piVal = new int[numItems];
                 Marshal.Copy((IntPtr)nativeItems->m_strVal, items.piVal, 0, numItems);
@@ -258,10 +258,9 @@ namespace ScannerMng
         /// </summary>
         private unsafe void NativeValueToManaged(ushort nativeType, SINative.SIValue* nativeVal, ref SIValue mngVal)
         {
-            int num = nativeType;
-            if (num != 1)
+            if (nativeType != SIProperty.SI_INT32)
             {
-                switch (num)
+                switch (nativeType)
                 {
                     case 7:
                         mngVal.bVal = *(int*)nativeVal;
@@ -288,10 +287,9 @@ namespace ScannerMng
         /// </summary>
         private unsafe void ManagedValueToNative(ushort nativeType, ref SIValue mngVal, SINative.SIValue* nativeVal)
         {
-            int num = nativeType;
-            if (num != 1)
+            if (nativeType != SIProperty.SI_INT32)
             {
-                switch (num)
+                switch (nativeType)
                 {
                     case 7:
                         *(int*)nativeVal = mngVal.bVal;
@@ -318,20 +316,12 @@ namespace ScannerMng
                 *(int*)nativeVal = mngVal.iVal;
             }
         }
-        protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool t)
+        protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
         {
             // With false, nothing is released and the scanner is left alone.
-            if (t)
+            if (disposing)
             {
-                try
-                {
-                }
-                finally
-                {
-                    // Placed in finally so the scanner is released even if the try block throws.
-                    this.m_scanner.Dispose();
-                }
-                return;
+                this.m_scanner.Dispose();
             }
         }
         public void Dispose()
