@@ -93,7 +93,7 @@ namespace CSSample
             // without padding.
             m_bmInfoHeader.biSize = (uint)Marshal.SizeOf(m_bmInfoHeader);   //BITMAPINFOHEADER
             m_bmInfoHeader.biPlanes = 1;
-            m_bmInfoHeader.biCompression = 0;  //BI_RGB
+            m_bmInfoHeader.biCompression = BI_RGB;
             m_bmInfoHeader.biXPelsPerMeter = 0;
             m_bmInfoHeader.biYPelsPerMeter = 0;
             m_bmInfoHeader.biClrUsed = 0;
@@ -266,7 +266,7 @@ namespace CSSample
         /// </summary>
         private bool DoFirstWrite()
         {           
-            int numTablelements = 0;
+            int numTableElements = 0;
             int colorTableSize = 0;
 
             // Must write a color table for grayscale and binary images.
@@ -276,7 +276,7 @@ namespace CSSample
 				// ramp is unchanged; the 1-bit branch sets that same entry to 255.
 				m_colorTable[1].rgbBlue = m_colorTable[1].rgbGreen = m_colorTable[1].rgbRed = 1;
                 colorTableSize = 256*4;
-                numTablelements = 256;
+                numTableElements = 256;
             }
             else if (m_bmInfoHeader.biBitCount == 1)
 			{
@@ -284,7 +284,7 @@ namespace CSSample
 				// bit is white.
 				m_colorTable[1].rgbBlue = m_colorTable[1].rgbGreen = m_colorTable[1].rgbRed = 255;
                 colorTableSize = 2*4;
-                numTablelements = 2;
+                numTableElements = 2;
             }
   
             // Update the offset
@@ -306,7 +306,7 @@ namespace CSSample
 
             // Do this here to stop problems with changing the color table
             // in the second pass in  8 BPP images.
-            for (int i = 0; i < numTablelements; i++)
+            for (int i = 0; i < numTableElements; i++)
             {
                 m_binaryWriter.Write(m_colorTable[i].rgbBlue);
                 m_binaryWriter.Write(m_colorTable[i].rgbGreen);

@@ -141,7 +141,7 @@ namespace CSSample
 
 		private bool CheckForCalibration()
 		{
-			ScannerMng.SICalibrationState calibrationState = 0;
+			ScannerMng.SICalibrationState calibrationState = ScannerMng.SICalibrationState.CALIBRATED;
 			ScannerMng.SIResult result;
 
 			result = m_scanner.SI_IsCalibrated(ref calibrationState);
@@ -196,7 +196,7 @@ namespace CSSample
 		/// </summary>
 		private bool ConfirmPaper(string message)
 		{
-			ScannerMng.SIPaperStatus paperStatus = 0;
+			ScannerMng.SIPaperStatus paperStatus = ScannerMng.SIPaperStatus.SI_PS_PAPER_OUT;
 			m_scanner.SI_GetPaperStatus(ref paperStatus);
 			while (paperStatus == ScannerMng.SIPaperStatus.SI_PS_PAPER_OUT)
 			{
@@ -377,7 +377,7 @@ namespace CSSample
 				AlignInPlace(ref buf, (int)numLinesRead, bytesPerLine);
 				if (result == ScannerMng.SIResult.SIR_SUCCESS && numLinesRead > 0)
 				{
-					bmpFile.Write(buf, (uint)((ulong)numLinesRead * (ulong)alignedBytesPerLine));
+					bmpFile.Write(buf, numLinesRead * (uint)alignedBytesPerLine);
 				}
 			}
 			while (result == ScannerMng.SIResult.SIR_SUCCESS);
