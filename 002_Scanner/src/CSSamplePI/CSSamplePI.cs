@@ -89,31 +89,31 @@ namespace CSSamplePI
             SIScanner.SI_GetProperty(propInfo);
             // The driver reports the list as a native array pointer plus count, so it is copied
             // into a managed array before use.
-            int[] list = new int[propInfo.list.numItems];
-            Marshal.Copy(propInfo.list.items.piVal, list, 0, propInfo.list.numItems);
+            int[] scanModes = new int[propInfo.list.numItems];
+            Marshal.Copy(propInfo.list.items.piVal, scanModes, 0, propInfo.list.numItems);
             scanModeComboBox.Items.Clear();
             // A mode other than BW, gray or RGB adds no item, so the current mode is selected as
             // the last item added, not by its index in the driver's list.
-            for (int i = 0; i < list.Length; ++i)
+            for (int i = 0; i < scanModes.Length; ++i)
             {
                 ///  check for each scan mode
-                if (list[i] == SIProperty.SI_SCANMODE_BW)
+                if (scanModes[i] == SIProperty.SI_SCANMODE_BW)
                 {
                     /// found a B&W scan mode, so add text to combo control
                     scanModeComboBox.Items.Add(m_blackAndWhiteText);
                 }
-                else if (list[i] == SIProperty.SI_SCANMODE_GRAY)
+                else if (scanModes[i] == SIProperty.SI_SCANMODE_GRAY)
                 {
                     ///  found a Gray scan mode, so add text to combo control
                     scanModeComboBox.Items.Add(m_grayText);
                 }
-                else if (list[i] == SIProperty.SI_SCANMODE_RGB)
+                else if (scanModes[i] == SIProperty.SI_SCANMODE_RGB)
                 {
                     ///  found a RGB scan mode, so add text to combo control
                     scanModeComboBox.Items.Add(m_colorText);
                 }
                 /// set the default ScanMode selection based on Scanner default setting
-                if (list[i] == propInfo.list.current.iVal)
+                if (scanModes[i] == propInfo.list.current.iVal)
                 {
                         scanModeComboBox.SelectedIndex = scanModeComboBox.Items.Count - 1;
                 }
@@ -123,14 +123,14 @@ namespace CSSamplePI
             propInfo.propertyID = SIProperty.SIP_XRESOLUTION;
 
             SIScanner.SI_GetProperty(propInfo);
-            int[] list2 = new int[propInfo.list.numItems];
-            Marshal.Copy(propInfo.list.items.piVal, list2, 0, propInfo.list.numItems);
+            int[] resolutions = new int[propInfo.list.numItems];
+            Marshal.Copy(propInfo.list.items.piVal, resolutions, 0, propInfo.list.numItems);
             resolutionComboBox.Items.Clear();
             // Resolutions are added as boxed ints. ControlsToProperties later casts SelectedItem
             // back to int, so they must stay ints.
             for (int i = 0; i < propInfo.list.numItems; ++i)
             {
-                resolutionComboBox.Items.Add(list2[i]);
+                resolutionComboBox.Items.Add(resolutions[i]);
             }
             /// set the default ScanResolution selection based on Scanner default setting
             resolutionComboBox.SelectedItem = propInfo.list.current.iVal;
@@ -268,16 +268,16 @@ namespace CSSamplePI
             Scanner.SIScanner.SI_GetProperty(propInfo);
             
             //  index into the list supplied by the SIProperty
-            string enumSelectedScanMode = (string)scanModeComboBox.SelectedItem;
-            if (enumSelectedScanMode.Equals(m_blackAndWhiteText))
+            string selectedScanMode = (string)scanModeComboBox.SelectedItem;
+            if (selectedScanMode.Equals(m_blackAndWhiteText))
             {
                 propInfo.list.current.iVal = SIProperty.SI_SCANMODE_BW;
             }
-            else if (enumSelectedScanMode.Equals(m_grayText))
+            else if (selectedScanMode.Equals(m_grayText))
             {
                 propInfo.list.current.iVal = SIProperty.SI_SCANMODE_GRAY;
             }
-            else if (enumSelectedScanMode.Equals(m_colorText))
+            else if (selectedScanMode.Equals(m_colorText))
             {
                 propInfo.list.current.iVal = SIProperty.SI_SCANMODE_RGB;
             }
@@ -448,7 +448,7 @@ namespace CSSamplePI
                 AlignInPlace(ref buffer, (int)linesScanned, sourceLineWidthInBytes);
                 if (res == SIResult.SIR_NOERROR && linesScanned > 0)
                 {
-                    bmFile.Write(buffer, (uint)linesScanned * (uint)paddedLineWidthInBytes);
+                    bmFile.Write(buffer, linesScanned * (uint)paddedLineWidthInBytes);
                 }
 
                 // Continue loop until scan is complete or any error occurs
