@@ -17,7 +17,7 @@ Public Class BitmapFile
         m_bmFileHeader.bfType = &H4D42       ' Always, as microsoft defines Bitmap
         m_bmFileHeader.bfReserved1 = 0
         m_bmFileHeader.bfReserved2 = 0
-        m_bmInfoHeader.biSize = 40
+        m_bmInfoHeader.biSize = m_sizeOfBitmapInfoHeader
         m_bmInfoHeader.biPlanes = 1
         m_bmInfoHeader.biCompression = BI_RGB   ' 0 Means uncompressed bitmap data.
         m_bmInfoHeader.biXPelsPerMeter = 0
@@ -123,7 +123,7 @@ Public Class BitmapFile
     End Function
 
     Private Function StructureToByteArray(ByVal aStruct As Object) As Byte()
-        Dim output() As Byte = New Byte(System.Runtime.InteropServices.Marshal.SizeOf(aStruct.GetType) + 1 - 1) {}
+        Dim output() As Byte = New Byte(System.Runtime.InteropServices.Marshal.SizeOf(aStruct.GetType)) {}
         Dim Handle As System.Runtime.InteropServices.GCHandle
 
         ' Pinning keeps the array from moving while StructureToPtr copies into it; the handle is
@@ -195,7 +195,7 @@ Public Class BitmapFile
         End If
 
         ' The offset is just 14 + 40 + however much the color table is (0 for 24 bit)
-        m_bmFileHeader.bfOffBits = CUInt(14 + 40 + CInt(colorTableSize))
+        m_bmFileHeader.bfOffBits = CUInt(m_sizeOfBitmapFileHeader + m_sizeOfBitmapInfoHeader + colorTableSize)
 
         Seek(0)
         Try

@@ -113,9 +113,9 @@ Private Sub PopulateControls()
 
     'populate the scan mode combo box with the scan modes
     'supported by the scanner
-    prop.propertyID = 8
+    prop.propertyID = SIProperty.SIP_SCAN_MODE
 
-    Dim sr1 As SIResult = SIScanner.SI_GetProperty(prop)
+    Dim sr As SIResult = SIScanner.SI_GetProperty(prop)
 
     'retrieve the list of valid scan modes from the scanner
     Dim scanModes As Integer() = New Integer(prop.list.numItems) {}
@@ -128,13 +128,13 @@ Private Sub PopulateControls()
 
     'reset the currently selected scan mode
     For i = 0 To prop.list.numItems - 1
-        ' Mode codes 0, 1 and 2 map to the three labels. ControlsToProperties maps the labels
+        ' The three mode codes map to the three labels. ControlsToProperties maps the labels
         ' back with the same codes, so both places must change together.
-        If scanModes(i) = 0 Then
+        If scanModes(i) = SIProperty.SI_SCANMODE_BW Then
             scanModeComboBox.Items.Add(m_blackAndWhiteText)
-        ElseIf scanModes(i) = 1 Then
+        ElseIf scanModes(i) = SIProperty.SI_SCANMODE_GRAY Then
             scanModeComboBox.Items.Add(m_grayText)
-        ElseIf scanModes(i) = 2 Then
+        ElseIf scanModes(i) = SIProperty.SI_SCANMODE_RGB Then
             scanModeComboBox.Items.Add(m_colorText)
         End If
 
@@ -147,9 +147,9 @@ Private Sub PopulateControls()
 
     'populate the resolution combo box with the resolutions
     'supported by the scanner
-    prop.propertyID = 4
+    prop.propertyID = SIProperty.SIP_XRESOLUTION
 
-    sr1 = SIScanner.SI_GetProperty(prop)
+    sr = SIScanner.SI_GetProperty(prop)
 
     'retrieve the list of valid resolutions from the scanne
     Dim resolutions As Integer() = New Integer(prop.list.numItems) {}
@@ -286,14 +286,14 @@ End Function
 'scan page acquisition).
 Private Function ConfirmPaper(ByVal message As String) As Boolean
 
-    Dim paperStatus As SIResult
-    ' If the status call leaves pstat untouched, this start value makes the user get a prompt.
-    Dim pstat As SIPaperStatus = SIPaperStatus.SI_PS_PAPER_OUT
+    Dim sr As SIResult
+    ' If the status call leaves paperStatus untouched, this start value makes the user get a prompt.
+    Dim paperStatus As SIPaperStatus = SIPaperStatus.SI_PS_PAPER_OUT
 
-    paperStatus = SIScanner.SI_GetPaperStatus(pstat)
+    sr = SIScanner.SI_GetPaperStatus(paperStatus)
     ' When paper is already in, the function returns True with no prompt. Otherwise it prompts
     ' until the sensor reports paper or the user cancels.
-    While pstat = SIPaperStatus.SI_PS_PAPER_OUT
+    While paperStatus = SIPaperStatus.SI_PS_PAPER_OUT
         'paper out, so ask the user to insert paper
         Dim dr As DialogResult = MessageBox.Show(message, _
         "ScanToFile", MessageBoxButtons.OKCancel)
@@ -303,7 +303,7 @@ Private Function ConfirmPaper(ByVal message As String) As Boolean
         End If
 
         'check to see if paper has been inserted
-        paperStatus = SIScanner.SI_GetPaperStatus(pstat)
+        sr = SIScanner.SI_GetPaperStatus(paperStatus)
     End While
 
     Return (True)
@@ -318,27 +318,27 @@ Private Sub ControlsToProperties()
     'The following two lines fix the bug in the original VB sample code
     'when scanning in Bitonal mode
     Dim prop As New SIProperty()
-    prop.propertyID = 8
+    prop.propertyID = SIProperty.SIP_SCAN_MODE
     ' Reading before setting fills prop with the driver's current data for this ID, so
     ' SetProperty sends back valid values for every field except the one changed.
     SIScanner.SI_GetProperty(prop)
 
     Dim sr As SIResult
-    Dim vbtoc As String = CStr(scanModeComboBox.SelectedItem)
+    Dim selectedScanMode As String = CStr(scanModeComboBox.SelectedItem)
 
     ' If the selected text matches no label, current keeps the mode read from the scanner.
-    If vbtoc.Equals(m_blackAndWhiteText) Then
-        prop.list.current.iVal = 0
-    ElseIf vbtoc.Equals(m_grayText) Then
-        prop.list.current.iVal = 1
-    ElseIf vbtoc.Equals(m_colorText) Then
-        prop.list.current.iVal = 2
+    If selectedScanMode.Equals(m_blackAndWhiteText) Then
+        prop.list.current.iVal = SIProperty.SI_SCANMODE_BW
+    ElseIf selectedScanMode.Equals(m_grayText) Then
+        prop.list.current.iVal = SIProperty.SI_SCANMODE_GRAY
+    ElseIf selectedScanMode.Equals(m_colorText) Then
+        prop.list.current.iVal = SIProperty.SI_SCANMODE_RGB
     End If
 
     sr = SIScanner.SI_SetProperty(prop)
 
     'update the scan resolution
-    prop.propertyID = 4
+    prop.propertyID = SIProperty.SIP_XRESOLUTION
     ' The same read-modify-write is needed for each ID, because prop is reused and still holds
     ' the previous property's data.
     SIScanner.SI_GetProperty(prop)
@@ -350,22 +350,22 @@ Private Sub ControlsToProperties()
     'allows the scanner to scan as large an image as possible at
     'a given resolution. This causes the hardware to scan the entirety
     'of the page.
-    prop.propertyID = 14
+    prop.propertyID = SIProperty.SIP_SCAN_WIDTH_IN_PIXELS
     SIScanner.SI_GetProperty(prop)
     ' The default depends on the resolution, so these two settings must come after the
     ' resolution is set.
     prop.range.current.iVal = prop.range.def.iVal
     sr = SIScanner.SI_SetProperty(prop)
 
-    prop.propertyID = 15
+    prop.propertyID = SIProperty.SIP_SCAN_LENGTH_IN_LINES
     SIScanner.SI_GetProperty(prop)
     prop.range.current.iVal = prop.range.def.iVal
     sr = SIScanner.SI_SetProperty(prop)
 
-    '8-bit gray scale
-    prop.propertyID = 17
+    'BGR channel order, the byte order of bitmap pixels
+    prop.propertyID = SIProperty.SIP_CHANNEL_ORDER
     SIScanner.SI_GetProperty(prop)
-    prop.list.current.iVal = 1
+    prop.list.current.iVal = SIProperty.SI_CO_BGR
     sr = SIScanner.SI_SetProperty(prop)
 
 End Sub
@@ -378,7 +378,7 @@ Private Function InitializeBitmapFile() As BitmapFile
     Dim bmpFile As New BitmapFile()
     Dim prop As New SIProperty()
 
-    prop.propertyID = 14
+    prop.propertyID = SIProperty.SIP_SCAN_WIDTH_IN_PIXELS
     Dim sr As SIResult = SIScanner.SI_GetProperty(prop)
 
     'image width is measured in pixels
@@ -387,11 +387,11 @@ Private Function InitializeBitmapFile() As BitmapFile
     'set bitmap height. This needs to be negated here because the
     'hardware scans from bottom to top, but the Bitmap file is organized
     'from top to bottom.
-    prop.propertyID = 15
+    prop.propertyID = SIProperty.SIP_SCAN_LENGTH_IN_LINES
     sr = SIScanner.SI_GetProperty(prop)
     bmpFile.SetHeight(-prop.range.current.iVal)
 
-    prop.propertyID = 7
+    prop.propertyID = SIProperty.SIP_BITS_PER_PIXEL
     sr = SIScanner.SI_GetProperty(prop)
     ' CUShort is checked and throws OverflowException for a value outside 0 to 65535.
     bmpFile.SetBitsPerPixel(CUShort(prop.sngle.current.iVal))
@@ -487,11 +487,11 @@ Private Sub OnScanButtonClicked( _
     Dim sip As New SIProperty()
     ' Read after ControlsToProperties so the line length matches the chosen mode and
     ' resolution.
-    sip.propertyID = 19
+    sip.propertyID = SIProperty.SIP_LINE_WIDTH_IN_BYTES
     Dim sr As SIResult = SIScanner.SI_GetProperty(sip)
 
     'store the bytes-per-line read
-    Dim nBytesPerLine As Integer = CInt(sip.sngle.current.iVal)
+    Dim nBytesPerLine As Integer = sip.sngle.current.iVal
 
     'determine the required byte alignment for this scan line
     Dim nAlignedBytesPerLine As Integer = nBytesPerLine + (4 - (nBytesPerLine Mod 4)) Mod 4
