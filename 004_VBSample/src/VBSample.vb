@@ -147,7 +147,7 @@ Public Class VBSample
     '  True if scanner call executed successfully, false if there was an error.
     '-------------------------------------------------------------------------
     Private Function CheckForCalibration() As Boolean
-        Dim calibrationState As SICalibrationState = 0
+        Dim calibrationState As SICalibrationState = SICalibrationState.CALIBRATED
 
         Dim result As SIResult
         result = m_scanner.SI_IsCalibrated(calibrationState)
@@ -210,7 +210,7 @@ Public Class VBSample
         Return True
     End Function
 
-    ' ConfimPaper
+    ' ConfirmPaper
     '-------------------------------------------------------------------------
     ' Check if the paper is inserted. If not, display MessageBox requesting
     ' the user insert the paper. 
@@ -221,13 +221,13 @@ Public Class VBSample
     '  the operation.
     '-------------------------------------------------------------------------
     Private Function ConfirmPaper(ByVal message As String) As Boolean
-        Dim paperStatus As SIPaperStatus = 0
+        Dim paperStatus As SIPaperStatus = SIPaperStatus.SI_PS_PAPER_OUT
         Dim result As SIResult
         result = m_scanner.SI_GetPaperStatus(paperStatus)
 
         ' Any nonzero status counts as paper present. The prompt repeats until then or until the
         ' user presses Cancel.
-        Do While paperStatus = 0
+        Do While paperStatus = SIPaperStatus.SI_PS_PAPER_OUT
 
             Dim dlgResult As DialogResult = MessageBox.Show( _
                 message, "ScanToFile", MessageBoxButtons.OKCancel)
